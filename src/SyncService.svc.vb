@@ -19,6 +19,19 @@ Public Class SyncService
         Dim dal As New SyncDAL
 
         Try
+            dsXML.ReadXmlSchema(New System.IO.StringReader(XMLSchema))
+            dsXML.ReadXml(New System.IO.StringReader(XML))
+
+            For Each dr As DataRow In dal.RetrieveTable(lTablesName, Nothing, Nothing).Rows
+                If dsXML.Tables.Contains(dr("TableName")) Then
+                    dal.SaveTable(dr("TableName"), dsXML.Tables(dr("TableName")), Nothing, Nothing)
+                    lUpdatedTableNames = If(String.IsNullOrEmpty(lUpdatedTableNames), dr("TableName"), String.Format("{0},{1}", lUpdatedTableNames, dr("TableName")))
+                End If
+            Next
+
+            ret = lUpdatedTableNames
+        Catch ex As Exception
+            m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
         Finally
 
         End Try
@@ -28,11 +41,18 @@ Public Class SyncService
 
 
     Public Function RetrieveSubmittedValidations(ByVal ClientID As String) As List(Of SubmittedValidation) Implements ISyncService.RetrieveSubmittedValidations
+        Dim ret As List(Of SubmittedValidation) = Nothing
         Dim dal As New OnlineValidationsDAL
         Try
+            ret = dal.RetrieveSubmittedValidations(ClientID)
+        Catch ex As Exception
+            ret = Nothing
+            m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
         Finally
             dal = Nothing
         End Try
+
+        Return ret
     End Function
 
     Public Function CompleteSubmittedValidation(ByVal SubmittedValidationID As String, ByVal EndResult As String) As Boolean Implements ISyncService.CompleteSubmittedValidation
@@ -702,6 +722,27 @@ Public Class SyncService
         Dim dt As New DataTable
 
         Try
+            dsNew.ReadXmlSchema(New System.IO.StringReader(XMLSchema))
+            dsNew.ReadXml(New System.IO.StringReader(XML))
+
+            dt = dal.RetrieveTable(lTablesName, Nothing, Nothing)
+            dsOld.Tables.Add(dt.Clone)
+
+            For Each dr As DataRow In dt.Rows
+                If dsNew.Tables.Contains(dr("TableName")) Then
+                    dal.SaveTable(dr("TableName"), dsNew.Tables(dr("TableName")), Nothing, Nothing)
+                    dr("TimeStamp") = dal.UpdateTimeStamp(dr("TableName"), Nothing, Nothing)
+                    dsOld.Tables(0).ImportRow(dr)
+                    lUpdatedTableNames = If(String.IsNullOrEmpty(lUpdatedTableNames), dr("TableName"), String.Format("{0},{1}", lUpdatedTableNames, dr("TableName")))
+                End If
+            Next
+
+            m_log.Info(String.Format("{0} : {1}", "Updated tables", lUpdatedTableNames))
+
+            dsXMLDataMining.XMLSchema = dsOld.GetXmlSchema
+            dsXMLDataMining.XML = dsOld.GetXml
+        Catch ex As Exception
+            m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
         Finally
             dal = Nothing
             dt = Nothing

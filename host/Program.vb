@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports CommonUtilities
 Imports CVPS_WCF
 

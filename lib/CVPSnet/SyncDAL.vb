@@ -36,9 +36,12 @@ Namespace CVPS_DAL.SystemHandler
             Dim updateSql As String = String.Format("UPDATE {0} SET {1} WHERE ""{2}"" = @p0", TableName, String.Join(", ", columns.Select(Function(c, i) String.Format("""{0}"" = @p{1}", c, i))), columns(0))
             Dim insertSql As String = String.Format("INSERT INTO {0} (""{1}"") VALUES ({2})", TableName, String.Join(""", """, columns), String.Join(", ", columns.Select(Function(c, i) "@p" & i)))
 
+            ' New parameters for each command: a parameter belongs to one command only.
+            Dim RowValues = Function(row As DataRow) columns.Select(Function(c, i) Parameter("p" & i, row(c))).ToArray()
+
             For Each dr As DataRow In dt.Rows
-                If ExecuteNonQuery(updateSql, conn, trans, columns.Select(Function(c, i) Parameter("p" & i, dr(c))).ToArray()) = 0 Then
-                    ExecuteNonQuery(insertSql, conn, trans, columns.Select(Function(c, i) Parameter("p" & i, dr(c))).ToArray())
+                If ExecuteNonQuery(updateSql, conn, trans, RowValues(dr)) = 0 Then
+                    ExecuteNonQuery(insertSql, conn, trans, RowValues(dr))
                 End If
             Next
 

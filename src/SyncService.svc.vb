@@ -275,7 +275,7 @@ Public Class SyncService
 
                                 If lDrivers.Count > 0 Then
 
-                                    For Each dr As Driver In lDrivers
+                                    For Each dr As Driver In lDrivers.ToArray()
 
                                         Try
                                             m_log.Info("Processing Driver!")
@@ -298,6 +298,7 @@ Public Class SyncService
 
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lDrivers.Remove(dr)
                                         End Try
 
                                     Next
@@ -365,7 +366,7 @@ Public Class SyncService
 
                                 If lVehicles.Count > 0 Then
 
-                                    For Each v As Vehicle In lVehicles
+                                    For Each v As Vehicle In lVehicles.ToArray()
 
                                         Try
                                             m_log.Info("Processing Vehicle!")
@@ -389,6 +390,7 @@ Public Class SyncService
 
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lVehicles.Remove(v)
                                         End Try
 
                                     Next
@@ -491,6 +493,7 @@ Public Class SyncService
                                     End If
                                 Catch ex As Exception
                                     m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                    lstVehDrivers.Add(String.Format("Error processing MasterVehicleDriverID = {0} - {1}", MasterVehicleDriverID, ex.Message))
                                 Finally
                                     MasterDriverID = 0
                                     MasterVehicleID = 0
@@ -558,7 +561,7 @@ Public Class SyncService
 
                                 If lFrequentParkerActivities.Count > 0 Then
 
-                                    For Each fpa As FrequentParkerActivity In lFrequentParkerActivities
+                                    For Each fpa As FrequentParkerActivity In lFrequentParkerActivities.ToArray()
 
                                         Try
                                             m_log.Info("Processing FrequentParkerActivity!")
@@ -588,6 +591,7 @@ Public Class SyncService
 
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lFrequentParkerActivities.Remove(fpa)
                                         End Try
 
                                     Next
@@ -783,7 +787,7 @@ Public Class SyncService
 
                                 If lRate.Count > 0 Then
 
-                                    For Each dr As Rate In lRate
+                                    For Each dr As Rate In lRate.ToArray()
 
                                         Try
                                             m_log.Info("Processing Rate!")
@@ -803,6 +807,7 @@ Public Class SyncService
                                             m_log.Info(String.Format("{0} : {1}", "RateSyncID", dr.RateSyncID))
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lRate.Remove(dr)
                                         End Try
 
                                     Next
@@ -870,7 +875,7 @@ Public Class SyncService
 
                                 If lDrivers.Count > 0 Then
 
-                                    For Each dr As Driver In lDrivers
+                                    For Each dr As Driver In lDrivers.ToArray()
 
                                         Try
                                             m_log.Info("Processing Driver!")
@@ -893,6 +898,7 @@ Public Class SyncService
                                             m_log.Info(String.Format("{0} : {1}", "DriverSyncID", dr.DriverSyncID))
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lDrivers.Remove(dr)
                                         End Try
 
                                     Next
@@ -960,7 +966,7 @@ Public Class SyncService
 
                                 If lPostings.Count > 0 Then
 
-                                    For Each dr As Posting In lPostings
+                                    For Each dr As Posting In lPostings.ToArray()
 
                                         Try
                                             m_log.Info("Processing Driver!")
@@ -981,6 +987,7 @@ Public Class SyncService
                                             m_log.Info(String.Format("{0} : {1}", "DriverSyncID", dr.PostingSyncID))
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lPostings.Remove(dr)
                                         End Try
 
                                     Next
@@ -1047,7 +1054,7 @@ Public Class SyncService
 
                                 If lParkings.Count > 0 Then
 
-                                    For Each dr As TicketInformation In lParkings
+                                    For Each dr As TicketInformation In lParkings.ToArray()
 
                                         Try
                                             m_log.Info("Processing Parking!")
@@ -1069,6 +1076,7 @@ Public Class SyncService
                                             m_log.Info("-----------------------------------")
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lParkings.Remove(dr)
                                         End Try
 
                                     Next
@@ -1136,7 +1144,7 @@ Public Class SyncService
 
                                 If lVehicles.Count > 0 Then
 
-                                    For Each dr As Vehicle In lVehicles
+                                    For Each dr As Vehicle In lVehicles.ToArray()
 
                                         Try
                                             m_log.Info("Processing Vehicle!")
@@ -1159,6 +1167,7 @@ Public Class SyncService
                                             m_log.Info(String.Format("{0} : {1}", "VehicleSyncID", dr.VehicleSyncID))
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lVehicles.Remove(dr)
                                         End Try
 
                                     Next
@@ -1226,7 +1235,7 @@ Public Class SyncService
 
                                 If lGuestType.Count > 0 Then
 
-                                    For Each dr As GuestType In lGuestType
+                                    For Each dr As GuestType In lGuestType.ToArray()
 
                                         Try
                                             m_log.Info("Processing Vehicle!")
@@ -1247,6 +1256,7 @@ Public Class SyncService
                                             m_log.Info(String.Format("{0} : {1}", "VehicleSyncID", dr.GuestTypeSyncID))
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lGuestType.Remove(dr)
                                         End Try
 
                                     Next
@@ -1314,7 +1324,7 @@ Public Class SyncService
 
                                 If lRatings.Count > 0 Then
 
-                                    For Each dr As Rating In lRatings
+                                    For Each dr As Rating In lRatings.ToArray()
 
                                         Try
                                             m_log.Info("Processing Rating!")
@@ -1334,6 +1344,7 @@ Public Class SyncService
                                             m_log.Info(String.Format("{0} : {1}", "RatingSyncID", dr.RatingSyncID))
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lRatings.Remove(dr)
                                         End Try
 
                                     Next
@@ -1400,7 +1411,7 @@ Public Class SyncService
 
                                 If lEmployee.Count > 0 Then
 
-                                    For Each dr As Employee In lEmployee
+                                    For Each dr As Employee In lEmployee.ToArray()
 
                                         Try
                                             m_log.Info("Processing Employee!")
@@ -1419,6 +1430,7 @@ Public Class SyncService
                                             m_log.Info(String.Format("{0} : {1}", "EmployeeSyncID", dr.EmployeeSyncID))
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lEmployee.Remove(dr)
                                         End Try
 
                                     Next
@@ -1488,7 +1500,7 @@ Public Class SyncService
 
                                 If lMobilePayTrans.Count > 0 Then
 
-                                    For Each mp As MobilePaymentTransactionHandler In lMobilePayTrans
+                                    For Each mp As MobilePaymentTransactionHandler In lMobilePayTrans.ToArray()
 
                                         Try
                                             m_log.Info(" Transaction Processing ")
@@ -1510,6 +1522,7 @@ Public Class SyncService
 
                                         Catch ex As Exception
                                             m_log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
+                                            lMobilePayTrans.Remove(mp)
                                         End Try
 
                                     Next

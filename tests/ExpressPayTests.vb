@@ -36,6 +36,9 @@ Public Class ExpressPayTests
         Assert.Equal("Changed", Scalar("SELECT FirstName FROM MasterDrivers WHERE MasterDriverID = @p0", id))
         Assert.Equal(1L, Scalar("SELECT count(*) FROM MasterDrivers WHERE LotID = @p0", lotID))
         Assert.Null(Client.UploadDrivers(lotID, Nothing))
+
+        Dim saved As List(Of Driver) = WhileRefusing("MasterDrivers", "DriverID", Function() Client.UploadDrivers(lotID, ToDataSetXML(NewTable("Drivers", "MasterDriverID,DriverID,License,FirstName,LastName", {0L, 7L, "ABC123", "Saved", "Driver"}, {0L, -7L, "ABC123", "Refused", "Driver"}))))
+        Assert.Equal("Saved", Assert.Single(saved).FirstName)
     End Sub
 
     <Fact>
@@ -47,6 +50,9 @@ Public Class ExpressPayTests
         Assert.Equal(id, UploadVehicle(lotID, id, "NEW-1"))
         Assert.Equal("NEW-1", Scalar("SELECT License FROM MasterVehicles WHERE MasterVehicleID = @p0", id))
         Assert.Equal(1L, Scalar("SELECT count(*) FROM MasterVehicles WHERE LotID = @p0", lotID))
+
+        Dim saved As List(Of Vehicle) = WhileRefusing("MasterVehicles", "VehicleID", Function() Client.UploadVehicles(lotID, ToDataSetXML(NewTable("Vehicles", "MasterVehicleID,VehicleID,License", {0L, 8L, "SAVED-1"}, {0L, -8L, "REFUSED-1"}))))
+        Assert.Equal("SAVED-1", Assert.Single(saved).License)
     End Sub
 
     <Fact>
@@ -79,6 +85,9 @@ Public Class ExpressPayTests
 
         Assert.True(id > 0)
         Assert.Equal(lotID, Scalar("SELECT LotId FROM MasterFrequentParkerActivities WHERE MasterFrequentParkerActivityID = @p0 AND TotalFee = 12.5 AND PaidDateTime = '2026-12-01 17:00'", id))
+
+        Dim saved As List(Of FrequentParkerActivity) = WhileRefusing("MasterFrequentParkerActivities", "FrequentParkerActivityID", Function() Client.UploadFrequentParkerActivities(lotID, ToDataSetXML(NewTable("Activities", "MasterFrequentParkerActivityID,FrequentParkerActivityID,LotId", {0L, 10L, lotID}, {0L, -10L, lotID}))))
+        Assert.Equal(10L, Assert.Single(saved).FrequentParkerActivityID)
     End Sub
 
     <Fact>

@@ -26,6 +26,16 @@ Friend Module TestService
         End Using
     End Function
 
+    ''' <summary>Answers Work's result, run while TableName refuses rows whose Column is below 0, as a database refuses a row that it can't take.</summary>
+    Public Function WhileRefusing(Of T)(ByVal TableName As String, ByVal Column As String, ByVal Work As Func(Of T)) As T
+        Scalar(String.Format("ALTER TABLE {0} ADD CONSTRAINT refused CHECK ({1} >= 0) NOT VALID", TableName, Column))
+        Try
+            Return Work()
+        Finally
+            Scalar(String.Format("ALTER TABLE {0} DROP CONSTRAINT refused", TableName))
+        End Try
+    End Function
+
     ''' <summary>A DataTable named TableName with the comma-separated Columns, typed after the first row's values.</summary>
     Public Function NewTable(ByVal TableName As String, ByVal Columns As String, ByVal ParamArray Rows()() As Object) As DataTable
         Dim dt As New DataTable(TableName)

@@ -35,6 +35,9 @@ Public Class ThirdPartyTests
         Assert.Equal({ids(0)}, Upload(Operation, location, columns, {ids(0), 1L, ChangedValue}))
         Assert.Equal(2L, Scalar(String.Format("SELECT count(*) FROM {0} WHERE LocationNumber = @p0", TableName), location))
         Assert.Equal(ChangedValue, Scalar(String.Format("SELECT {0} FROM {1} WHERE {2} = @p0 AND LocationNumber = @p1", FieldName, TableName, SyncIDName), ids(0), location))
+
+        Dim saved As List(Of Long) = WhileRefusing(TableName, IDName, Function() Upload(Operation, location, columns, {0L, 3L, Value}, {0L, -3L, Value}))
+        Assert.True(Assert.Single(saved) > ids(1))
     End Sub
 
 End Class

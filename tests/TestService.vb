@@ -2,6 +2,9 @@ Imports Npgsql
 Imports CVPS_WCF
 Imports CVPSnet.CVPS_Objects
 
+' The test classes share one client channel, whose first call opens it, and some change a table's rules for a while: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>SyncService as its clients reach it: in the console host's ServiceHost at setting ServiceUri, called through
 ''' a ChannelFactory; and the database behind it, for putting rows in and reading them back.</summary>
 Friend Module TestService

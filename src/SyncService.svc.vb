@@ -1511,10 +1511,10 @@ Public Class SyncService
 
 
                                             If mp.TransactionSyncID > 0 Then
-                                                dal.Addupdateordeletemobilepaymenttransaction(mp, Enums.Actions.UPDATE, "WCF_Service", 0, Nothing, Nothing, LocationNumber)
+                                                dal.AddUpdateOrDeleteMobilePaymentTransaction(mp, Enums.Actions.UPDATE, "WCF_Service", 0, Nothing, Nothing, LocationNumber)
                                                 m_log.Info("After Update DAL.addupdateordeletemobilepaymenttransaction")
                                             Else
-                                                dal.Addupdateordeletemobilepaymenttransaction(mp, Enums.Actions.INSERT, "WCF_Service", 0, Nothing, Nothing, LocationNumber)
+                                                dal.AddUpdateOrDeleteMobilePaymentTransaction(mp, Enums.Actions.INSERT, "WCF_Service", 0, Nothing, Nothing, LocationNumber)
                                                 m_log.Info("After Insert DAL.addupdateordeletemobilepaymenttransaction")
                                             End If
 

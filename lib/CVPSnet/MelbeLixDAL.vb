@@ -39,7 +39,7 @@ Namespace CVPS_DAL.MelbeLixHandler
             Return AddUpdateOrDeleteRow(Item, Action, "TPEmployees", "EmployeeSyncID", {"EmployeeID", "EmployeeNumber"}, "LocationNumber", LocationNumber, conn, trans)
         End Function
 
-        Public Function Addupdateordeletemobilepaymenttransaction(ByVal Item As MobilePaymentTransactionHandler, ByVal Action As Enums.Actions, ByVal UserName As String, ByVal UserID As Integer, ByVal conn As NpgsqlConnection, ByVal trans As NpgsqlTransaction, ByVal LocationNumber As String) As Boolean
+        Public Function AddUpdateOrDeleteMobilePaymentTransaction(ByVal Item As MobilePaymentTransactionHandler, ByVal Action As Enums.Actions, ByVal UserName As String, ByVal UserID As Integer, ByVal conn As NpgsqlConnection, ByVal trans As NpgsqlTransaction, ByVal LocationNumber As String) As Boolean
             Return AddUpdateOrDeleteRow(Item, Action, "TPMobilePaymentTransactions", "TransactionSyncID", {"TransactionID", "ParkingTransID"}, "LocationNumber", LocationNumber, conn, trans)
         End Function
 

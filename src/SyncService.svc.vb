@@ -138,7 +138,7 @@ Public Class SyncService
         Try
             m_log.Info(String.Format("Begining {0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name))
             m_log.Info(String.Format("LotID : {0}", LotID))
-            ds = dal.RetrieveCompaniesWithoutBy(LotID)
+            ds = dal.RetrieveCompaniesWithoutLotID(LotID)
             If ds IsNot Nothing Then
 
                 If ds.Tables.Count > 0 Then

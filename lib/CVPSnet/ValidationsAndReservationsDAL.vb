@@ -44,7 +44,7 @@ Namespace CVPS_DAL.ReservationsHandler
         Inherits BaseDAL
 
         ''' <summary>The companies not yet given LotID.</summary>
-        Public Function RetrieveCompaniesWithoutBy(ByVal LotID As String) As DataSet
+        Public Function RetrieveCompaniesWithoutLotID(ByVal LotID As String) As DataSet
             Dim ds As New DataSet
             ds.Tables.Add(FillTable("Companies", "SELECT * FROM Companies c WHERE NOT EXISTS (SELECT 1 FROM CompanyLots cl WHERE cl.CompanyID = c.CompanyID AND cl.LotID = @LotID) ORDER BY CompanyID", Nothing, Nothing, Parameter("LotID", LotID)))
             Return ds

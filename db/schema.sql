@@ -1,7 +1,7 @@
 -- The sync service's tables. PostgreSQL stands in for SQL Server: names are unquoted, so PostgreSQL folds
 -- them to lower case and the DAL's SQL finds them whatever their case. Loading it again changes nothing.
 
--- Jobs 1-2: validations submitted for a client, until the client completes them.
+-- Validations submitted for a client, until the client completes them.
 CREATE TABLE IF NOT EXISTS SubmittedValidations (
     SubmittedValidationID bigserial PRIMARY KEY,
     ClientID varchar NOT NULL,
@@ -9,14 +9,14 @@ CREATE TABLE IF NOT EXISTS SubmittedValidations (
     Completed boolean NOT NULL DEFAULT false
 );
 
--- Jobs 3-4: a lot's reservations, until the lot has synced them.
+-- A lot's reservations, until the lot has synced them.
 CREATE TABLE IF NOT EXISTS Reservations (
     ReservationsID bigserial PRIMARY KEY,
     LotID varchar NOT NULL,
     Synced boolean NOT NULL DEFAULT false
 );
 
--- Jobs 5-6: companies, and the lots that each has been given.
+-- Companies, and the lots that each has been given.
 CREATE TABLE IF NOT EXISTS Companies (
     CompanyID bigserial PRIMARY KEY,
     CompanyName varchar
@@ -28,7 +28,7 @@ CREATE TABLE IF NOT EXISTS CompanyLots (
     PRIMARY KEY (CompanyID, LotID)
 );
 
--- Jobs 7-14: express pay's master rows, each with the lot that uploaded it.
+-- Express pay's master rows, each with the lot that uploaded it.
 CREATE TABLE IF NOT EXISTS MasterDrivers (
     MasterDriverID bigserial PRIMARY KEY,
     LotID varchar,
@@ -78,7 +78,7 @@ CREATE TABLE IF NOT EXISTS LotSyncs (
     PRIMARY KEY (LotID, TableName, MasterID)
 );
 
--- Jobs 15-23: the rows of third-party locations.
+-- The rows of third-party locations.
 CREATE TABLE IF NOT EXISTS TPRates (
     RateSyncID bigserial PRIMARY KEY,
     LocationNumber varchar,
@@ -148,7 +148,7 @@ CREATE TABLE IF NOT EXISTS TPMobilePaymentTransactions (
     ParkingTransID bigint
 );
 
--- Jobs 24-25: the tables that clients may send, and when each was last written.
+-- The tables that clients may send, and when each was last written.
 CREATE TABLE IF NOT EXISTS Sync (
     TableName varchar PRIMARY KEY,
     TimeStamp timestamp

@@ -711,8 +711,6 @@ Public Class SyncService
 #Region "TP"
 
     Public Function SyncDataMining(ByVal LocationNumber As String, ByVal XMLSchema As String, ByVal XML As String) As DataSetXML Implements ISyncService.SyncDataMining
-        Dim ret As String = String.Empty
-
         Dim dsOld As New DataSet
         Dim dsNew As New DataSet
         Dim dsXMLDataMining As New DataSetXML
